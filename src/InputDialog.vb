@@ -26,4 +26,11 @@ Public NotInheritable Class InputDialog
         Result = InitialText
     End Sub
 
+    ''' <summary>
+    ''' Enter closes the dialog, as its title asks.
+    ''' </summary>
+    Private Sub Dateiauswaehlen_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles Dateiauswaehlen.KeyDown
+        If e.KeyCode = Keys.Enter Then Close()
+    End Sub
+
 End Class

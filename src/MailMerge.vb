@@ -22,7 +22,7 @@ Public NotInheritable Class MailMerge
     Private lJobId As Long
     Private sSenderAddress As String
     Private sSenderName As String
-    Private bDebug As Boolean = AppContext.mj.debug
+    Private bDebug As Boolean = AppContext.Settings.debug
 
     Public Content As New MailDispatch
     Public LoadedId As Long
@@ -88,7 +88,7 @@ Public NotInheritable Class MailMerge
 
                         For i As Integer = 1 To iCount
                             Dim oRecipient As New MailRecipient
-                            oRecipient.Address = CStr(dc.GetValue(0))
+                            oRecipient.Address = sParts(i - 1)
                             oRecipient.DisplayName = CStr(dc.GetValue(1))
 
                             lRecipients.Add(oRecipient)
@@ -316,7 +316,7 @@ Public NotInheritable Class MailMerge
         Dim sFile As String
         Dim sValue As String = String.Empty
 
-        If AppContext.mj.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564796817))
+        If AppContext.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564796817))
         If dictTranslations.Count = 0 Then LoadTranslations()
 
         sFile = sTemplateFile
@@ -333,7 +333,7 @@ Public NotInheritable Class MailMerge
             MsgBox(StringResolver.kz(564796903) & sFile & StringResolver.kz(564796916))
         Else
             sText = File.ReadAllText(sFile)
-            If AppContext.mj.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564796878))
+            If AppContext.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564796878))
 
             If dictPlaceholders.Count = 0 Then
                 Try
@@ -374,7 +374,7 @@ Public NotInheritable Class MailMerge
             oMatches = oRegex.Matches(sText)
             bSuppressErrors = False
 
-            If AppContext.mj.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564796241))
+            If AppContext.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564796241))
 
             If oMatches.Count > 0 Then
                 For Each oMatch As Match In oMatches
@@ -450,7 +450,7 @@ Public NotInheritable Class MailMerge
                 Next
             End If
 
-            If AppContext.mj.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564795309))
+            If AppContext.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564795309))
             dc.Close()
         End If
 
@@ -878,7 +878,7 @@ Public NotInheritable Class MailMerge
         oReader.Close()
 
         oCmd.Dispose()
-        Return sResult
+        Return sFound
     End Function
 
     Private Function LoadSummaryFields(ByVal lId As Long) As Boolean
@@ -927,7 +927,7 @@ Public NotInheritable Class MailMerge
         Dim oCmd As New Odbc.OdbcCommand(sSQL, db)
         oReader = oCmd.ExecuteReader()
 
-        If AppContext.mj.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564789792))
+        If AppContext.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564789792))
 
         If oReader.HasRows Then
             iFields = oReader.FieldCount
@@ -952,7 +952,7 @@ Public NotInheritable Class MailMerge
         oReader.Close()
         oCmd.Dispose()
 
-        If AppContext.mj.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564789773))
+        If AppContext.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564789773))
         Return True
     End Function
 
@@ -1248,7 +1248,7 @@ Public NotInheritable Class MailMerge
                     Else
                         MsgBox(StringResolver.kz(564789640) & sFile)
                     End If
-                ElseIf AppContext.mj.ViaOutlookInterop Then
+                ElseIf AppContext.Settings.ViaOutlookInterop Then
                     Dim oOutlook As New WindowsApplication1.Outlook2
                     oOutlook.Send(Content, sCommand)
                 Else
@@ -1918,7 +1918,7 @@ Public NotInheritable Class MailMerge
         System.Runtime.InteropServices.Marshal.ReleaseComObject(oAccounts)
         System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession)
 
-        If Not bAccountFound And Not AppContext.mj.ForceSend Then
+        If Not bAccountFound And Not AppContext.Settings.ForceSend Then
             sCommand = StringResolver.kz(564800721)
             MsgBox(StringResolver.kz(564800552) & Content.Subject & StringResolver.kz(564800542))
         End If

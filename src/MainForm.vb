@@ -3,7 +3,7 @@ Imports System.IO
 
 Public NotInheritable Class MainForm
     Public Connection As New OdbcConnection
-    Private logEnabled As Boolean = AppContext.mj.debug
+    Private logEnabled As Boolean = AppContext.Settings.debug
     Private currentPassword As String = String.Empty
     Private logfilename As String = String.Format("logfile_{0}.log", DateTime.Today.ToString("dd_MM_yyyy"))
     ''' <summary>
@@ -24,7 +24,7 @@ Public NotInheritable Class MainForm
     ''' </summary>
     Public Sub HandleCommandLine(ByVal argument As String)
         Dim DataBase As New ComposeForm
-        Dim logEnabled As Boolean = AppContext.mj.debug
+        Dim logEnabled As Boolean = AppContext.Settings.debug
 
         ' Only the dev user gets sample arguments; anyone else sees a message, and End stops the
         ' whole process.
@@ -83,7 +83,7 @@ Public NotInheritable Class MainForm
                     If DbPath = "Outlook" Then
 
                         Dim email3 As New MailMerge(DBPassword, strDBPath, Connection)
-                        email3.SendMail(AppContext.mj.Send)
+                        email3.SendMail(AppContext.Settings.Send)
 
                     Else
                         Dim EmailProgress As New ComposeForm

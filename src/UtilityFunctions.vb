@@ -100,7 +100,7 @@ Friend Module UtilityFunctions
     End Function
 
     Function StripPattern(ByRef MailAddress As Object) As String
-        MailAddress = Regex.Replace(CStr(MailAddress), "<[^>]+([^>]+)>", "")
+        MailAddress = Regex.Replace(CStr(MailAddress), "<[^>]+>", "")
         Return CStr(MailAddress)
     End Function
 

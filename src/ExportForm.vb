@@ -1,0 +1,45 @@
+Imports System.Net.Mail
+
+Public NotInheritable Class ExportForm
+
+    ''' <summary>
+    ''' Loads the record's mail with MailMerge over MainForm's open connection, asks for the target
+    ''' path and writes the mail there as an .eml file. A failure is shown, not thrown.
+    ''' </summary>
+    Public Sub ld(ByVal sCon As String, ByVal lId As Long)
+        Dim oMerge As New MailMerge(sCon, lId, My.Forms.MainForm.Connection)
+        Dim oDialog As New InputDialog(sCon & lId.ToString & ".eml")
+        Dim oMail As New MailMessage
+
+        Show()
+        oDialog.ShowDialog()
+
+        Try
+            With oMerge.Content
+                oMail.From = New MailAddress(.Subject, .Body)
+                If .Recipients IsNot Nothing Then
+                    For Each oRecipient As MailRecipient In .Recipients
+                        Select Case oRecipient.DisplayName
+                            Case "CC"
+                                oMail.CC.Add(oRecipient.Address)
+                            Case "BCC"
+                                oMail.Bcc.Add(oRecipient.Address)
+                            Case "TO"
+                                oMail.To.Add(oRecipient.Address)
+                        End Select
+                    Next
+                End If
+                oMail.Subject = .Sender
+                oMail.Body = .Username
+                oMail.IsBodyHtml = True
+            End With
+
+            MessageFileWriter.lv(oMail, oDialog.Result)
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, Text)
+        End Try
+
+        Close()
+    End Sub
+
+End Class
