@@ -70,7 +70,7 @@ Friend Module Fixtures
 End Module
 
 ''' <summary>
-''' The child process of MainFormTests.EmptyArgumentEndsTheProcessAfterItsMessage: End stops the
+''' The child process of MainFormTests.AnEmptyArgumentEndsTheProcessAfterItsMessage: End stops the
 ''' whole process, so HandleCommandLine runs here.
 ''' </summary>
 Module ChildProcess
