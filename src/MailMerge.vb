@@ -560,7 +560,7 @@ Public NotInheritable Class MailMerge
                             Case Else
                                 sKey = StringResolver.kz(564793467)
                         End Select
-                        dictAmountFields.Add(sKey, sValue)
+                        dictAmountFields(sKey) = sValue
                     End If
                 End If
             End While
@@ -1259,6 +1259,7 @@ Public NotInheritable Class MailMerge
             MsgBox(StringResolver.kz(564789564))
         End If
 
+        oMail.Dispose()
         Return bSuccess
     End Function
 
@@ -1583,7 +1584,7 @@ Public NotInheritable Class MailMerge
                     If Not IsDBNull(dc.GetValue(1)) Then sText += StringResolver.kz(564819891) & dc.GetValue(1) + StringResolver.kz(564802201)
                     If Not IsDBNull(dc.GetValue(2)) Then sText += StringResolver.kz(564819840) & dc.GetValue(2) + StringResolver.kz(564802201)
                     If Not IsDBNull(dc.GetValue(3)) Then sText += StringResolver.kz(564819857) & dc.GetValue(3) + StringResolver.kz(564802201)
-                    If Not IsDBNull(dc.GetValue(3)) Then sText += StringResolver.kz(564819857) & dc.GetValue(5) + StringResolver.kz(564802201)
+                    If Not IsDBNull(dc.GetValue(5)) Then sText += StringResolver.kz(564819857) & dc.GetValue(5) + StringResolver.kz(564802201)
                     If Not IsDBNull(dc.GetValue(4)) Then sText += StringResolver.kz(564819946) & dc.GetValue(4) + StringResolver.kz(564802201)
                     bFirst = False
                 Else
@@ -1680,9 +1681,10 @@ Public NotInheritable Class MailMerge
         If oReader.HasRows Then
             If Not IsDBNull(oReader.GetValue(0)) Then
                 sResult = CStr(oReader.GetValue(0))
-                oReader.Close()
             End If
         End If
+        oReader.Close()
+        oCmd.Dispose()
 
         Return sResult
     End Function
@@ -1972,8 +1974,8 @@ Public NotInheritable Class MailMerge
                 oApp = GetObject(Nothing, StringResolver.kz(564817126))
             Else
                 Dim sPath As String = ReadFromComObject(StringResolver.kz(564817148))
-                Shell(sPath, AppWinStyle.MinimizedFocus)
-                While Not IsObjectRunning(StringResolver.kz(564817126))
+                Dim oProcess As Process = Process.GetProcessById(Shell(sPath, AppWinStyle.MinimizedFocus))
+                While Not IsObjectRunning(StringResolver.kz(564817126)) AndAlso Not oProcess.HasExited
                     Application.DoEvents()
                 End While
                 oApp = GetObject(Nothing, StringResolver.kz(564817126))

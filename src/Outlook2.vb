@@ -45,13 +45,13 @@ Public Class Outlook2
                 Select Case item.DisplayName
                     Case "CC"
                         recipient = OutlookMessage.Recipients.Add(item.Address)
-                        recipient.Type = 1
+                        recipient.Type = 2
                     Case "BCC"
                         recipient = OutlookMessage.Recipients.Add(item.Address)
-                        recipient.Type = 2
+                        recipient.Type = 3
                     Case "TO"
                         recipient = OutlookMessage.Recipients.Add(item.Address)
-                        recipient.Type = 3
+                        recipient.Type = 1
                 End Select
             Next
         End If
@@ -98,7 +98,7 @@ Public Class Outlook2
 
                     Dim oAttachment As Object = OutlookMessage.Attachments.Add(match.Groups(1).Value)
                     mimeType = GetMimeType(match.Groups(1).Value)
-                    oAttachment.PropertySet.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x3712001F ", mimeType)
+                    oAttachment.PropertySet.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x370E001F", mimeType)
                     oAttachment.PropertySet.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x3712001F", "att-" & iCount.ToString)
                 Catch ex As System.Exception
 
