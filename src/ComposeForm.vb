@@ -11,14 +11,14 @@ Public NotInheritable Class ComposeForm
         oMerge = New MailMerge(sCon, lId, oConnection)
 
         With oMerge.Content
-            SenderText.Text = .Body & " <" & .Subject & ">"
+            SenderText.Text = .SenderName & " <" & .SenderAddress & ">"
             If .Recipients IsNot Nothing Then
                 For Each oRecipient As MailRecipient In .Recipients
-                    RecipientList.Items.Add(oRecipient.DisplayName & ": " & oRecipient.Address)
+                    RecipientList.Items.Add(oRecipient.RecipientType & ": " & oRecipient.Address)
                 Next
             End If
-            SubjectText.Text = .Sender
-            HtmlEditor.DocumentHtml = .Username
+            SubjectText.Text = .Subject
+            HtmlEditor.DocumentHtml = .HtmlBody
             If .Attachments IsNot Nothing Then AttachmentList.Items.AddRange(.Attachments.ToArray)
         End With
     End Sub
@@ -28,9 +28,9 @@ Public NotInheritable Class ComposeForm
     ''' </summary>
     Private Sub SendButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles SendButton.Click
         With oMerge.Content
-            .Sender = SubjectText.Text
-            .Username = HtmlEditor.DocumentHtml
-            .Host = New HtmlFormatter().jk(.Username)
+            .Subject = SubjectText.Text
+            .HtmlBody = HtmlEditor.DocumentHtml
+            .TextBody = New HtmlFormatter().jk(.HtmlBody)
             .Message = Nothing
         End With
 

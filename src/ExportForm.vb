@@ -16,10 +16,10 @@ Public NotInheritable Class ExportForm
 
         Try
             With oMerge.Content
-                oMail.From = New MailAddress(.Subject, .Body)
+                oMail.From = New MailAddress(.SenderAddress, .SenderName)
                 If .Recipients IsNot Nothing Then
                     For Each oRecipient As MailRecipient In .Recipients
-                        Select Case oRecipient.DisplayName
+                        Select Case oRecipient.RecipientType
                             Case "CC"
                                 oMail.CC.Add(oRecipient.Address)
                             Case "BCC"
@@ -29,8 +29,8 @@ Public NotInheritable Class ExportForm
                         End Select
                     Next
                 End If
-                oMail.Subject = .Sender
-                oMail.Body = .Username
+                oMail.Subject = .Subject
+                oMail.Body = .HtmlBody
                 oMail.IsBodyHtml = True
             End With
 

@@ -89,7 +89,7 @@ Public NotInheritable Class MailMerge
                         For i As Integer = 1 To iCount
                             Dim oRecipient As New MailRecipient
                             oRecipient.Address = sParts(i - 1)
-                            oRecipient.DisplayName = CStr(dc.GetValue(1))
+                            oRecipient.RecipientType = CStr(dc.GetValue(1))
 
                             lRecipients.Add(oRecipient)
                         Next
@@ -142,11 +142,11 @@ Public NotInheritable Class MailMerge
     Private Sub ApplyDefaultSender()
 
         If sSenderAddress IsNot Nothing AndAlso sSenderAddress.Length > 0 Then
-            Content.Subject = sSenderAddress
+            Content.SenderAddress = sSenderAddress
         End If
 
         If sSenderName IsNot Nothing AndAlso sSenderName.Length > 0 Then
-            Content.Body = sSenderName
+            Content.SenderName = sSenderName
         End If
 
     End Sub
@@ -1110,7 +1110,7 @@ Public NotInheritable Class MailMerge
             oEditor.SpellCheckOptions.DictionaryFilePath = Nothing
             oEditor.SpellCheckOptions.UserDictionaryFilePath = String.Empty
             oEditor.SpellCheckOptions.WaitAlertMessage = StringResolver.kz(564790193)
-            oEditor.DocumentHtml = Content.Username
+            oEditor.DocumentHtml = Content.HtmlBody
             Content.Message = oEditor.Content.GetEmailMessageWithLocalImagesEmbedded()
         End If
 
@@ -1135,7 +1135,7 @@ Public NotInheritable Class MailMerge
 
         If Content.Recipients IsNot Nothing Then
             For Each oRecipient As MailRecipient In Content.Recipients
-                Select Case oRecipient.DisplayName
+                Select Case oRecipient.RecipientType
                     Case StringResolver.kz(564802714)
                         oMail.To.Add(oRecipient.Address)
                         oMime.To.Add(New MailboxAddress(oRecipient.Address, oRecipient.Address))
@@ -1162,30 +1162,30 @@ Public NotInheritable Class MailMerge
             Next
         End If
 
-        If UtilityFunctions.MatchesPattern(Content.Subject) Then
-            If Content.Body IsNot Nothing AndAlso Content.Body.Length > 0 Then
-                oMail.From = New System.Net.Mail.MailAddress(Content.Subject, Content.Body)
-                oMime.From.Add(New MailboxAddress(Content.Body, Content.Subject))
+        If UtilityFunctions.MatchesPattern(Content.SenderAddress) Then
+            If Content.SenderName IsNot Nothing AndAlso Content.SenderName.Length > 0 Then
+                oMail.From = New System.Net.Mail.MailAddress(Content.SenderAddress, Content.SenderName)
+                oMime.From.Add(New MailboxAddress(Content.SenderName, Content.SenderAddress))
             Else
-                oMail.From = New System.Net.Mail.MailAddress(Content.Subject)
-                oMime.From.Add(New MailboxAddress(Content.Subject, Content.Subject))
+                oMail.From = New System.Net.Mail.MailAddress(Content.SenderAddress)
+                oMime.From.Add(New MailboxAddress(Content.SenderAddress, Content.SenderAddress))
             End If
         Else
             bSuccess = False
         End If
 
-        oMail.Subject = Content.Sender
-        oMime.Subject = Content.Sender
+        oMail.Subject = Content.Subject
+        oMime.Subject = Content.Subject
 
-        oTextView = System.Net.Mail.AlternateView.CreateAlternateViewFromString(Content.Host, Nothing, StringResolver.kz(564789439))
+        oTextView = System.Net.Mail.AlternateView.CreateAlternateViewFromString(Content.TextBody, Nothing, StringResolver.kz(564789439))
         oMail.AlternateViews.Add(oTextView)
         oMail.IsBodyHtml = True
-        oBuilder.TextBody = Content.Host
+        oBuilder.TextBody = Content.TextBody
 
-        Content.Username = Regex.Replace(Content.Username, StringResolver.kz(564789388), StringResolver.kz(564789407), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        oHtmlView = System.Net.Mail.AlternateView.CreateAlternateViewFromString(Content.Username, Nothing, StringResolver.kz(564789489))
+        Content.HtmlBody = Regex.Replace(Content.HtmlBody, StringResolver.kz(564789388), StringResolver.kz(564789407), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        oHtmlView = System.Net.Mail.AlternateView.CreateAlternateViewFromString(Content.HtmlBody, Nothing, StringResolver.kz(564789489))
         oMail.AlternateViews.Add(oHtmlView)
-        oBuilder.HtmlBody = Content.Username
+        oBuilder.HtmlBody = Content.HtmlBody
 
         oMime.Body = oBuilder.ToMessageBody()
 
@@ -1199,7 +1199,7 @@ Public NotInheritable Class MailMerge
 
             Cursor.Current = Cursors.WaitCursor
 
-            sHtml = Content.Username
+            sHtml = Content.HtmlBody
             UtilityFunctions.StripPattern(sHtml)
 
             SaveOutgoingMessage(lJobId, 2)
@@ -1473,25 +1473,25 @@ Public NotInheritable Class MailMerge
                 If Not IsDBNull(dc.GetValue(0)) Then sTemplate = dc.GetValue(0).ToString
 
                 If Not IsDBNull(dc.GetValue(2)) Then
-                    Content.Sender = dc.GetValue(2).ToString
+                    Content.Subject = dc.GetValue(2).ToString
                 Else
-                    Content.Sender = String.Empty
+                    Content.Subject = String.Empty
                 End If
-                If Content.Sender.IndexOf(StringResolver.kz(564795406)) > -1 Then Content.Sender = ReplacePlaceholders(Content.Sender)
+                If Content.Subject.IndexOf(StringResolver.kz(564795406)) > -1 Then Content.Subject = ReplacePlaceholders(Content.Subject)
 
                 If Not IsDBNull(dc.GetValue(3)) AndAlso CallByName(dc.GetValue(3), StringResolver.kz(564792223), CallType.Get) > 0 Then
-                    Content.Subject = CStr(dc.GetValue(3))
-                    If Not IsDBNull(dc.GetValue(4)) AndAlso CallByName(dc.GetValue(4), StringResolver.kz(564792223), CallType.Get) > 0 Then Content.Body = CStr(dc.GetValue(4))
+                    Content.SenderAddress = CStr(dc.GetValue(3))
+                    If Not IsDBNull(dc.GetValue(4)) AndAlso CallByName(dc.GetValue(4), StringResolver.kz(564792223), CallType.Get) > 0 Then Content.SenderName = CStr(dc.GetValue(4))
                 Else
-                    Content.Subject = sSenderAddress
-                    Content.Body = sSenderName
+                    Content.SenderAddress = sSenderAddress
+                    Content.SenderName = sSenderName
                 End If
 
                 Dim oTo As MailRecipient
                 If Not IsDBNull(dc.GetValue(5)) AndAlso dc.GetValue(5).ToString.Length > 0 Then
                     oTo = New MailRecipient
                     oTo.Address = CStr(dc.GetValue(5))
-                    oTo.DisplayName = StringResolver.kz(564802714)
+                    oTo.RecipientType = StringResolver.kz(564802714)
                     If oTo.Address.IndexOf(StringResolver.kz(564795406)) > -1 Then oTo.Address = ReplacePlaceholders(oTo.Address)
                     RemoveRecipientsOfType(StringResolver.kz(564802714))
                     Content.Recipients.Add(oTo)
@@ -1501,7 +1501,7 @@ Public NotInheritable Class MailMerge
                 If Not IsDBNull(dc.GetValue(6)) AndAlso dc.GetValue(6).ToString.Length > 0 Then
                     oCc = New MailRecipient
                     oCc.Address = CStr(dc.GetValue(6))
-                    oCc.DisplayName = StringResolver.kz(564802787)
+                    oCc.RecipientType = StringResolver.kz(564802787)
                     If oCc.Address.IndexOf(StringResolver.kz(564795406)) > -1 Then oCc.Address = ReplacePlaceholders(oCc.Address)
                     RemoveRecipientsOfType(StringResolver.kz(564802787))
                     Content.Recipients.Add(oCc)
@@ -1511,7 +1511,7 @@ Public NotInheritable Class MailMerge
                 If Not IsDBNull(dc.GetValue(7)) AndAlso dc.GetValue(7).ToString.Length > 0 Then
                     oBcc = New MailRecipient
                     oBcc.Address = CStr(dc.GetValue(7))
-                    oBcc.DisplayName = StringResolver.kz(564802792)
+                    oBcc.RecipientType = StringResolver.kz(564802792)
                     If oBcc.Address.IndexOf(StringResolver.kz(564795406)) > -1 Then oBcc.Address = ReplacePlaceholders(oBcc.Address)
                     RemoveRecipientsOfType(StringResolver.kz(564802792))
                     Content.Recipients.Add(oBcc)
@@ -1548,14 +1548,14 @@ Public NotInheritable Class MailMerge
         End Try
 
         oFormatter = New HtmlFormatter
-        Content.Username = MergeTemplateFile(lId, sTemplate)
-        Content.Host = oFormatter.jk(Content.Username)
+        Content.HtmlBody = MergeTemplateFile(lId, sTemplate)
+        Content.TextBody = oFormatter.jk(Content.HtmlBody)
     End Sub
 
     Private Sub RemoveRecipientsOfType(ByVal sType As String)
         Dim iLast As Integer = Content.Recipients.Count - 1
         For i As Integer = iLast To 0 Step -1
-            If Content.Recipients(i).DisplayName = sType Then Content.Recipients.RemoveAt(i)
+            If Content.Recipients(i).RecipientType = sType Then Content.Recipients.RemoveAt(i)
         Next
     End Sub
 
@@ -1720,14 +1720,14 @@ Public NotInheritable Class MailMerge
         Dim oCmd As New Odbc.OdbcCommand
         Dim sSQL As String = String.Empty
         Dim bSuccess As Boolean = True
-        Dim bBody As Byte() = System.Text.Encoding.UTF8.GetBytes(Content.Username)
+        Dim bBody As Byte() = System.Text.Encoding.UTF8.GetBytes(Content.HtmlBody)
 
         oCmd.Connection = db
 
         Try
-            If Content.Sender Is Nothing Then Content.Sender = String.Empty
+            If Content.Subject Is Nothing Then Content.Subject = String.Empty
 
-            sSQL = StringResolver.kz(564818500) & Regex.Replace(Content.Sender, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818878) & Str(iStatus) & StringResolver.kz(564818844) & Replace(Content.Subject, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818935) & lId.ToString
+            sSQL = StringResolver.kz(564818500) & Regex.Replace(Content.Subject, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818878) & Str(iStatus) & StringResolver.kz(564818844) & Replace(Content.SenderAddress, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818935) & lId.ToString
             oCmd.CommandText = sSQL
             oCmd.Parameters.Clear()
             oCmd.Parameters.AddWithValue(StringResolver.kz(564818893), bBody)
@@ -1740,7 +1740,7 @@ Public NotInheritable Class MailMerge
             dc.Close()
 
             For Each oRecipient As MailRecipient In Content.Recipients
-                sSQL = StringResolver.kz(564818711) & lId.ToString & StringResolver.kz(564818085) & Replace(oRecipient.Address, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818099) & Replace(oRecipient.DisplayName, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818110)
+                sSQL = StringResolver.kz(564818711) & lId.ToString & StringResolver.kz(564818085) & Replace(oRecipient.Address, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818099) & Replace(oRecipient.RecipientType, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818110)
                 oCmd.CommandText = sSQL
                 dc = oCmd.ExecuteReader()
                 dc.Close()
@@ -1762,10 +1762,10 @@ Public NotInheritable Class MailMerge
 
             If lRecordId > 0 Then
                 sSQL = StringResolver.kz(564817973)
-                sSQL = sSQL & StringResolver.kz(564818011) & Regex.Replace(Content.Sender, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818361) & Now.ToString(StringResolver.kz(564818317)) & StringResolver.kz(564818405) & Str(lSenderId) & StringResolver.kz(564802201) & Str(lLinkedId) & StringResolver.kz(564818419)
+                sSQL = sSQL & StringResolver.kz(564818011) & Regex.Replace(Content.Subject, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818361) & Now.ToString(StringResolver.kz(564818317)) & StringResolver.kz(564818405) & Str(lSenderId) & StringResolver.kz(564802201) & Str(lLinkedId) & StringResolver.kz(564818419)
             Else
                 sSQL = StringResolver.kz(564818429)
-                sSQL = sSQL & StringResolver.kz(564818011) & Regex.Replace(Content.Sender, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818361) & Now.ToString(StringResolver.kz(564818317)) & StringResolver.kz(564818405) & Str(lSenderId) & StringResolver.kz(564802201) & Str(lFallbackId) & StringResolver.kz(564818419)
+                sSQL = sSQL & StringResolver.kz(564818011) & Regex.Replace(Content.Subject, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818361) & Now.ToString(StringResolver.kz(564818317)) & StringResolver.kz(564818405) & Str(lSenderId) & StringResolver.kz(564802201) & Str(lFallbackId) & StringResolver.kz(564818419)
             End If
 
             oCmd.CommandText = sSQL
@@ -1802,7 +1802,7 @@ Public NotInheritable Class MailMerge
                 lLinkedId = 0
             End If
 
-            sSQL = StringResolver.kz(564817599) & Str(lLinkedId) & StringResolver.kz(564817450) & Regex.Replace(Content.Sender, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564817457) & Replace(Content.Username, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564817471) & Str(iStatus) & StringResolver.kz(564817412) & Now.ToString(StringResolver.kz(564818317)) & StringResolver.kz(564817435) & Str(lFallbackId) & StringResolver.kz(564789976)
+            sSQL = StringResolver.kz(564817599) & Str(lLinkedId) & StringResolver.kz(564817450) & Regex.Replace(Content.Subject, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564817457) & Replace(Content.HtmlBody, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564817471) & Str(iStatus) & StringResolver.kz(564817412) & Now.ToString(StringResolver.kz(564818317)) & StringResolver.kz(564817435) & Str(lFallbackId) & StringResolver.kz(564789976)
             oCmd.CommandText = sSQL
             dc = oCmd.ExecuteReader()
             dc.Close()
@@ -1815,7 +1815,7 @@ Public NotInheritable Class MailMerge
             dc.Close()
 
             For Each oRecipient As MailRecipient In Content.Recipients
-                sSQL = StringResolver.kz(564818711) & lNewId.ToString & StringResolver.kz(564818085) & Replace(oRecipient.Address, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818099) & Replace(oRecipient.DisplayName, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818110)
+                sSQL = StringResolver.kz(564818711) & lNewId.ToString & StringResolver.kz(564818085) & Replace(oRecipient.Address, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818099) & Replace(oRecipient.RecipientType, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818110)
                 oCmd.CommandText = sSQL
                 dc = oCmd.ExecuteReader()
                 dc.Close()
@@ -1830,10 +1830,10 @@ Public NotInheritable Class MailMerge
 
             If lRecordId > 0 Then
                 sSQL = StringResolver.kz(564817973)
-                sSQL = sSQL & StringResolver.kz(564818011) & Regex.Replace(Content.Sender, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818361) & Now.ToString(StringResolver.kz(564818317)) & StringResolver.kz(564818405) & Str(lSenderId) & StringResolver.kz(564802201) & Str(lLinkedId) & StringResolver.kz(564818419)
+                sSQL = sSQL & StringResolver.kz(564818011) & Regex.Replace(Content.Subject, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818361) & Now.ToString(StringResolver.kz(564818317)) & StringResolver.kz(564818405) & Str(lSenderId) & StringResolver.kz(564802201) & Str(lLinkedId) & StringResolver.kz(564818419)
             Else
                 sSQL = StringResolver.kz(564818429)
-                sSQL = sSQL & StringResolver.kz(564818011) & Regex.Replace(Content.Sender, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818361) & Now.ToString(StringResolver.kz(564818317)) & StringResolver.kz(564818405) & Str(lSenderId) & StringResolver.kz(564802201) & Str(lFallbackId) & StringResolver.kz(564818419)
+                sSQL = sSQL & StringResolver.kz(564818011) & Regex.Replace(Content.Subject, StringResolver.kz(564801422), StringResolver.kz(564818865)) & StringResolver.kz(564818361) & Now.ToString(StringResolver.kz(564818317)) & StringResolver.kz(564818405) & Str(lSenderId) & StringResolver.kz(564802201) & Str(lFallbackId) & StringResolver.kz(564818419)
             End If
 
             oCmd.CommandText = sSQL
@@ -1909,7 +1909,7 @@ Public NotInheritable Class MailMerge
 
         For i = 1 To iCount
             oAccount = oAccounts(i)
-            If CallByName(CallByName(oAccount, StringResolver.kz(564817766), CallType.Get), StringResolver.kz(564817780), CallType.Get) = Content.Subject.ToLower Then
+            If CallByName(CallByName(oAccount, StringResolver.kz(564817766), CallType.Get), StringResolver.kz(564817780), CallType.Get) = Content.SenderAddress.ToLower Then
                 CallByName(oItem, StringResolver.kz(564817734), CallType.Set, oAccount)
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oAccount)
                 bAccountFound = True
@@ -1922,12 +1922,12 @@ Public NotInheritable Class MailMerge
 
         If Not bAccountFound And Not AppContext.Settings.ForceSend Then
             sCommand = StringResolver.kz(564800721)
-            MsgBox(StringResolver.kz(564800552) & Content.Subject & StringResolver.kz(564800542))
+            MsgBox(StringResolver.kz(564800552) & Content.SenderAddress & StringResolver.kz(564800542))
         End If
 
         If Content.Recipients IsNot Nothing Then
             For Each oEntry As MailRecipient In Content.Recipients
-                Select Case oEntry.DisplayName
+                Select Case oEntry.RecipientType
                     Case StringResolver.kz(564802714)
                         oRecipient = CallByName(CallByName(oItem, StringResolver.kz(564817753), CallType.Get), StringResolver.kz(564800800), CallType.Get, oEntry.Address)
                         CallByName(oRecipient, StringResolver.kz(564817070), CallType.Let, 1)
@@ -1947,9 +1947,9 @@ Public NotInheritable Class MailMerge
             Next
         End If
 
-        CallByName(oItem, StringResolver.kz(564817077), CallType.Let, Content.Sender)
+        CallByName(oItem, StringResolver.kz(564817077), CallType.Let, Content.Subject)
         CallByName(oItem, StringResolver.kz(564817031), CallType.Let, 2)
-        CallByName(oItem, StringResolver.kz(564821597), CallType.Let, Content.Username)
+        CallByName(oItem, StringResolver.kz(564821597), CallType.Let, Content.HtmlBody)
 
         EmbedInlineImages(oApp, oItem)
 

@@ -1,9 +1,9 @@
 ''' <summary>
-''' Holds one address together with the name shown beside it.
+''' Holds one address together with its recipient type: "TO", "CC" or "BCC".
 ''' </summary>
 Public NotInheritable Class MailRecipient
 
     Public Property Address As String
-    Public Property DisplayName As String
+    Public Property RecipientType As String
 
 End Class

@@ -20,10 +20,10 @@ Public Class Outlook2
         Dim oAccounts As Microsoft.Office.Interop.Outlook.Accounts = oSession.Accounts
         Dim i As Integer
         ' Outlook collections are 1-based. The first account whose display name equals
-        ' mailObject.Subject, ignoring case, becomes the sending account.
+        ' mailObject.SenderAddress, ignoring case, becomes the sending account.
         For i = 1 To oAccounts.Count
             Dim oAccount As Microsoft.Office.Interop.Outlook.Account = oAccounts.Item(i)
-            If oAccount.DisplayName.ToLower = mailObject.Subject.ToLower Then
+            If oAccount.DisplayName.ToLower = mailObject.SenderAddress.ToLower Then
                 OutlookMessage.SendUsingAccount = oAccount
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oAccount)
                 FindAccount = True
@@ -36,13 +36,13 @@ Public Class Outlook2
         ' instead of sending. It is passed ByVal, so the caller's value is unchanged.
         If Not FindAccount And AppContext.Settings.ForceSend = False Then
             SendOrOpen = ""
-            MsgBox("Mail lijkt niet uit account " & mailObject.Subject & " te komen. Handmatige actie vereist.")
+            MsgBox("Mail lijkt niet uit account " & mailObject.SenderAddress & " te komen. Handmatige actie vereist.")
         End If
         If Not mailObject.Recipients Is Nothing Then
             For Each item As MailRecipient In mailObject.Recipients
                 Dim recipient
-                ' Entries whose DisplayName is not exactly "CC", "BCC" or "TO" are skipped.
-                Select Case item.DisplayName
+                ' Entries whose RecipientType is not exactly "CC", "BCC" or "TO" are skipped.
+                Select Case item.RecipientType
                     Case "CC"
                         recipient = OutlookMessage.Recipients.Add(item.Address)
                         recipient.Type = 2
@@ -60,9 +60,9 @@ Public Class Outlook2
                 OutlookMessage.Attachments.Add(item, Type.Missing, Type.Missing, Type.Missing)
             Next
         End If
-        OutlookMessage.Subject = mailObject.Sender
+        OutlookMessage.Subject = mailObject.Subject
         OutlookMessage.BodyFormat = Microsoft.Office.Interop.Outlook.OlBodyFormat.olFormatHTML
-        OutlookMessage.HTMLBody = mailObject.Username
+        OutlookMessage.HTMLBody = mailObject.HtmlBody
         ' Reads HTMLBody, so it must run after the body is set above.
         SetInlineImages(oOutlookApplication, OutlookMessage)
         If SendOrOpen = "SEND" Then
