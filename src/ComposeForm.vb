@@ -7,8 +7,8 @@ Public NotInheritable Class ComposeForm
     ''' Loads the record's mail with MailMerge and shows it for review: sender, recipients, subject,
     ''' HTML body and attachments.
     ''' </summary>
-    Public Sub LoadMessage(ByVal sCon As String, ByVal lId As Long, ByVal oConnection As OdbcConnection)
-        oMerge = New MailMerge(sCon, lId, oConnection)
+    Public Sub LoadMessage(ByVal sBasePath As String, ByVal lId As Long, ByVal oConnection As OdbcConnection)
+        oMerge = New MailMerge(sBasePath, lId, oConnection)
 
         With oMerge.Content
             SenderText.Text = .SenderName & " <" & .SenderAddress & ">"
@@ -30,7 +30,7 @@ Public NotInheritable Class ComposeForm
         With oMerge.Content
             .Subject = SubjectText.Text
             .HtmlBody = HtmlEditor.DocumentHtml
-            .TextBody = New HtmlFormatter().jk(.HtmlBody)
+            .TextBody = New HtmlFormatter().ToPlainText(.HtmlBody)
             .Message = Nothing
         End With
 

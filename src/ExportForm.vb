@@ -6,9 +6,9 @@ Public NotInheritable Class ExportForm
     ''' Loads the record's mail with MailMerge over MainForm's open connection, asks for the target
     ''' path and writes the mail there as an .eml file. A failure is shown, not thrown.
     ''' </summary>
-    Public Sub ld(ByVal sCon As String, ByVal lId As Long)
-        Dim oMerge As New MailMerge(sCon, lId, My.Forms.MainForm.Connection)
-        Dim oDialog As New InputDialog(sCon & lId.ToString & ".eml")
+    Public Sub ExportMessage(ByVal sBasePath As String, ByVal lId As Long)
+        Dim oMerge As New MailMerge(sBasePath, lId, My.Forms.MainForm.Connection)
+        Dim oDialog As New InputDialog(sBasePath & lId.ToString & ".eml")
         Dim oMail As New MailMessage
 
         Show()
@@ -34,7 +34,7 @@ Public NotInheritable Class ExportForm
                 oMail.IsBodyHtml = True
             End With
 
-            MessageFileWriter.lv(oMail, oDialog.Result)
+            MessageFileWriter.Write(oMail, oDialog.Result)
         Catch ex As Exception
             MessageBox.Show(ex.Message, Text)
         End Try

@@ -10,7 +10,7 @@ Public NotInheritable Class HtmlFormatter
     ''' Head, style and script parts are dropped; line breaks in the source read as spaces, and br
     ''' and the ends of p and div become line breaks. Then the tags go and entities are decoded.
     ''' </summary>
-    Public Function jk(ByVal sHtml As String) As String
+    Public Function ToPlainText(ByVal sHtml As String) As String
         Dim sText As String = Regex.Replace(sHtml, "<(head|style|script)\b.*?</\1\s*>", String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 
         sText = Regex.Replace(sText, "\s*[\r\n]+\s*", " ")

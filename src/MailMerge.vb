@@ -46,19 +46,19 @@ Public NotInheritable Class MailMerge
     Private dictPlaceholders As New Dictionary(Of String, String)
     Private dictSummaryFields As New Dictionary(Of String, String)
 
-    Public Sub New(ByVal pl_sCon As String, ByVal pl_lAccountID As Long, ByRef oOdbcConnection As Odbc.OdbcConnection)
+    Public Sub New(ByVal pl_sBasePath As String, ByVal pl_lJobId As Long, ByRef oOdbcConnection As Odbc.OdbcConnection)
 
-        lJobId = pl_lAccountID
+        lJobId = pl_lJobId
         db = oOdbcConnection
-        sBasePath = pl_sCon
+        sBasePath = pl_sBasePath
 
-        ReadRecipients(pl_lAccountID)
+        ReadRecipients(pl_lJobId)
 
-        LoadedId = ReadJobHeader(pl_lAccountID)
+        LoadedId = ReadJobHeader(pl_lJobId)
         If LoadedId > 0 Then
             LoadMessage(LoadedId)
         Else
-            ReadAttachments(pl_lAccountID)
+            ReadAttachments(pl_lJobId)
             ApplyDefaultSender()
         End If
     End Sub
@@ -308,7 +308,7 @@ Public NotInheritable Class MailMerge
         dictTranslations.Add(StringResolver.kz(564796518), StringResolver.kz(564796532))
         dictTranslations.Add(StringResolver.kz(564796499), StringResolver.kz(564796833))
 
-        sDateFormat = ConnectionStringFactory.je(sBasePath & StringResolver.kz(564803071), StringResolver.kz(564803023), StringResolver.kz(564796850), StringResolver.kz(564796803))
+        sDateFormat = ConnectionStringFactory.ReadIniValue(sBasePath & StringResolver.kz(564803071), StringResolver.kz(564803023), StringResolver.kz(564796850), StringResolver.kz(564796803))
     End Sub
 
     Private Function MergeTemplateFile(ByVal lId As Long, ByVal sTemplateFile As String) As String
@@ -1117,20 +1117,20 @@ Public NotInheritable Class MailMerge
         oMail = Content.Message
         oMime = New MimeMessage
 
-        If ConnectionStringFactory.je(sBasePath & StringResolver.kz(564803071), StringResolver.kz(564803023), StringResolver.kz(564790205), StringResolver.kz(564802831)) = StringResolver.kz(564802867) Then
+        If ConnectionStringFactory.ReadIniValue(sBasePath & StringResolver.kz(564803071), StringResolver.kz(564803023), StringResolver.kz(564790205), StringResolver.kz(564802831)) = StringResolver.kz(564802867) Then
             LoadSenderSettings(lJobId, sHost, iPort, sUser, sPassword, bAuth)
         Else
-            sHost = ConnectionStringFactory.je(sBasePath & StringResolver.kz(564803071), StringResolver.kz(564803023), StringResolver.kz(564790167), StringResolver.kz(564793467))
+            sHost = ConnectionStringFactory.ReadIniValue(sBasePath & StringResolver.kz(564803071), StringResolver.kz(564803023), StringResolver.kz(564790167), StringResolver.kz(564793467))
             If sHost = StringResolver.kz(564793467) Then
                 MsgBox(StringResolver.kz(564790245))
                 bSuccess = False
             ElseIf sHost = StringResolver.kz(564790031) Then
                 bSuccess = False
             End If
-            iPort = CInt(ConnectionStringFactory.je(sBasePath & StringResolver.kz(564803071), StringResolver.kz(564803023), StringResolver.kz(564790122), StringResolver.kz(564790138)))
-            sUser = ConnectionStringFactory.je(sBasePath & StringResolver.kz(564803071), StringResolver.kz(564803023), StringResolver.kz(564790083), String.Empty)
-            sPassword = ConnectionStringFactory.je(sBasePath & StringResolver.kz(564803071), StringResolver.kz(564803023), StringResolver.kz(564790099), String.Empty)
-            bAuth = CInt(ConnectionStringFactory.je(sBasePath & StringResolver.kz(564803071), StringResolver.kz(564803023), StringResolver.kz(564790109), StringResolver.kz(564802831))) = 1
+            iPort = CInt(ConnectionStringFactory.ReadIniValue(sBasePath & StringResolver.kz(564803071), StringResolver.kz(564803023), StringResolver.kz(564790122), StringResolver.kz(564790138)))
+            sUser = ConnectionStringFactory.ReadIniValue(sBasePath & StringResolver.kz(564803071), StringResolver.kz(564803023), StringResolver.kz(564790083), String.Empty)
+            sPassword = ConnectionStringFactory.ReadIniValue(sBasePath & StringResolver.kz(564803071), StringResolver.kz(564803023), StringResolver.kz(564790099), String.Empty)
+            bAuth = CInt(ConnectionStringFactory.ReadIniValue(sBasePath & StringResolver.kz(564803071), StringResolver.kz(564803023), StringResolver.kz(564790109), StringResolver.kz(564802831))) = 1
         End If
 
         If Content.Recipients IsNot Nothing Then
@@ -1231,7 +1231,7 @@ Public NotInheritable Class MailMerge
                     oMail.Headers.Add(StringResolver.kz(564789254), StringResolver.kz(564802867))
                     Dim sGuid As String = Guid.NewGuid().ToString
                     Dim sFile As String = sBasePath & StringResolver.kz(564789265) & sGuid & StringResolver.kz(564789346)
-                    MessageFileWriter.lv(oMail, sFile)
+                    MessageFileWriter.Write(oMail, sFile)
 
                     If oSenderInfo.StripHeaders = StringResolver.kz(564802867) Then sFile = StripHeaderLines(sFile)
 
@@ -1549,7 +1549,7 @@ Public NotInheritable Class MailMerge
 
         oFormatter = New HtmlFormatter
         Content.HtmlBody = MergeTemplateFile(lId, sTemplate)
-        Content.TextBody = oFormatter.jk(Content.HtmlBody)
+        Content.TextBody = oFormatter.ToPlainText(Content.HtmlBody)
     End Sub
 
     Private Sub RemoveRecipientsOfType(ByVal sType As String)

@@ -10,7 +10,7 @@ Public NotInheritable Class MainForm
     ''' Evaluated once per form instance; the first argument is the drive of the program folder,
     ''' e.g. "C:\" for "C:\App\".
     ''' </summary>
-    Private Test As Boolean = (ConnectionStringFactory.je(AppDomain.CurrentDomain.BaseDirectory.Substring(0, 2) & "\", "Vertical", "mkw32", "") = "Test")
+    Private Test As Boolean = (ConnectionStringFactory.ReadIniValue(AppDomain.CurrentDomain.BaseDirectory.Substring(0, 2) & "\", "Vertical", "mkw32", "") = "Test")
 
     Public Sub New()
 
@@ -78,7 +78,7 @@ Public NotInheritable Class MainForm
                 If iAnzahlMails = 1 Then
                     Dim email As New ExportForm
 
-                    email.ld(DBPassword, strDBPath)
+                    email.ExportMessage(DBPassword, strDBPath)
                 Else
                     If DbPath = "Outlook" Then
 
@@ -129,7 +129,7 @@ Public NotInheritable Class MainForm
         ' Test selects the driver that also accepts .accdb files.
         If Test Then Provider_Type_Version = "{Microsoft Access Driver (*.mdb, *.accdb)}"
 
-        dbPath = ConnectionStringFactory.je(DBPassword & "Drivers\Vertical", "Vertical", "Database", "{Microsoft Access Driver (*.mdb, *.accdb)}")
+        dbPath = ConnectionStringFactory.ReadIniValue(DBPassword & "Drivers\Vertical", "Vertical", "Database", "{Microsoft Access Driver (*.mdb, *.accdb)}")
 
         Connection.ConnectionString = "DBQ=" & dbPath & ";DRIVER=" & Provider_Type_Version & ";UID=;PASSWORD=" & Conn_Pass & ";SERVER=" & Conn_Name & ";"
 

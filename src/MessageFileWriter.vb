@@ -7,7 +7,7 @@ Friend NotInheritable Class MessageFileWriter
     ''' Writes oMail as an .eml file at sFile. SmtpClient's pickup directory names the file itself,
     ''' so the mail is written into a new temporary folder and copied to sFile from there.
     ''' </summary>
-    Public Shared Sub lv(ByVal oMail As MailMessage, ByVal sFile As String)
+    Public Shared Sub Write(ByVal oMail As MailMessage, ByVal sFile As String)
         Dim sFolder As String = Path.Combine(Path.GetTempPath, Guid.NewGuid.ToString)
 
         Directory.CreateDirectory(sFolder)

@@ -7,7 +7,7 @@ Public Class MailPartsTests
         Dim html As String = "<html><head><style>p {color: red}</style></head><body>" & vbCrLf &
             "<p class=""greeting"">Dear <b>Ms</b> M&uuml;ller,</p><div>first line<br/>second   &amp; last</div></body></html>"
 
-        Assert.Equal("Dear Ms Müller," & vbCrLf & "first line" & vbCrLf & "second   & last", New HtmlFormatter().jk(html))
+        Assert.Equal("Dear Ms Müller," & vbCrLf & "first line" & vbCrLf & "second   & last", New HtmlFormatter().ToPlainText(html))
     End Sub
 
     <Fact>
@@ -16,7 +16,7 @@ Public Class MailPartsTests
         mail.IsBodyHtml = True
         Dim file As String = Path.Combine(Path.GetTempPath, Guid.NewGuid.ToString & ".eml")
 
-        MessageFileWriter.lv(mail, file)
+        MessageFileWriter.Write(mail, file)
 
         Dim text As String = IO.File.ReadAllText(file)
         Assert.Contains("From: sender@example.com", text)
