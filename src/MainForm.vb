@@ -4,7 +4,7 @@ Imports System.IO
 Public NotInheritable Class MainForm
     Public Connection As New OdbcConnection
     Private logEnabled As Boolean = AppContext.Settings.debug
-    Private currentPassword As String = String.Empty
+    Private currentBasePath As String = String.Empty
     Private logfilename As String = String.Format("logfile_{0}.log", DateTime.Today.ToString("dd_MM_yyyy"))
     ''' <summary>
     ''' Evaluated once per form instance; the first argument is the drive of the program folder,
@@ -18,13 +18,11 @@ Public NotInheritable Class MainForm
 
     End Sub
     ''' <summary>
-    ''' The argument is split on "|": field 0 is the database key, 1 a record number, 2 a mode, 3 a
+    ''' The argument is split on "|": field 0 is the base folder, 1 a record number, 2 a mode, 3 a
     ''' count. Fewer than four fields throw IndexOutOfRangeException, and a non-numeric field 1 or 3
     ''' throws InvalidCastException.
     ''' </summary>
     Public Sub HandleCommandLine(ByVal argument As String)
-        Dim DataBase As New ComposeForm
-        Dim logEnabled As Boolean = AppContext.Settings.debug
 
         ' Only the dev user gets sample arguments; anyone else sees a message, and End stops the
         ' whole process.
@@ -40,32 +38,32 @@ Public NotInheritable Class MainForm
 
         If argument.Length > 0 Then
 
-            Dim arrMyArr() As String = argument.Split("|".ToCharArray())
-            Dim DBPassword As String = arrMyArr(0)
-            Dim strDBPath As Long = CLng("" & arrMyArr(1))
-            Dim DbPath As String = arrMyArr(2)
-            Dim iAnzahlMails As Integer = CInt("" & arrMyArr(3))
+            Dim fields() As String = argument.Split("|".ToCharArray())
+            Dim BasePath As String = fields(0)
+            Dim RecordId As Long = CLng("" & fields(1))
+            Dim Mode As String = fields(2)
+            Dim iAnzahlMails As Integer = CInt("" & fields(3))
 
-            ' A new key always reopens the connection; the same key reconnects only when it is
-            ' closed or broken.
-            If currentPassword <> DBPassword Then
+            ' A new base folder always reopens the connection; the same one reconnects only when it
+            ' is closed or broken.
+            If currentBasePath <> BasePath Then
 
-                currentPassword = DBPassword
+                currentBasePath = BasePath
 
                 If Connection.State = ConnectionState.Open Then
                     CloseConnection()
                 End If
 
-                ConnectToServer(currentPassword)
+                ConnectToServer(currentBasePath)
 
             Else
                 If Connection.State = ConnectionState.Closed Or Connection.State = ConnectionState.Broken Then
-                    ConnectToServer(currentPassword)
+                    ConnectToServer(currentBasePath)
                 End If
             End If
 
             ' A zero or negative record number stops here and nothing is sent.
-            If Not strDBPath > 0 Then
+            If Not RecordId > 0 Then
                 MsgBox("Database Path not correct. Check DBSystem.ini.")
                 If logEnabled Then
 
@@ -76,20 +74,20 @@ Public NotInheritable Class MainForm
             Else
                 ' A count of 1 always exports, so the mode field is read only for other counts.
                 If iAnzahlMails = 1 Then
-                    Dim email As New ExportForm
+                    Dim exporter As New ExportForm
 
-                    email.ExportMessage(DBPassword, strDBPath)
+                    exporter.ExportMessage(BasePath, RecordId)
                 Else
-                    If DbPath = "Outlook" Then
+                    If Mode = "Outlook" Then
 
-                        Dim email3 As New MailMerge(DBPassword, strDBPath, Connection)
-                        email3.SendMail(AppContext.Settings.Send)
+                        Dim merge As New MailMerge(BasePath, RecordId, Connection)
+                        merge.SendMail(AppContext.Settings.Send)
 
                     Else
-                        Dim EmailProgress As New ComposeForm
+                        Dim compose As New ComposeForm
 
-                        EmailProgress.LoadMessage(DBPassword, strDBPath, Connection)
-                        EmailProgress.Show()
+                        compose.LoadMessage(BasePath, RecordId, Connection)
+                        compose.Show()
 
                     End If
 
@@ -106,19 +104,19 @@ Public NotInheritable Class MainForm
             If System.Windows.Forms.SystemInformation.UserName = "devuser" Then argument = "DevSampleArgs"
         End If
 
-        Dim arrMyArr() As String = argument.Split("|".ToCharArray())
-        Dim DBPassword As String = arrMyArr(0)
+        Dim fields() As String = argument.Split("|".ToCharArray())
+        Dim BasePath As String = fields(0)
         ' A 1x1 size keeps the window practically out of sight while it works.
         Me.Width = 1
         Me.Height = 1
 
         ' HandleCommandLine runs only if this first open succeeds.
-        If ConnectToServer(DBPassword) Then
+        If ConnectToServer(BasePath) Then
             HandleCommandLine(argument)
         End If
     End Sub
     'Database opening
-    Public Function ConnectToServer(ByVal DBPassword As String) As Boolean
+    Public Function ConnectToServer(ByVal BasePath As String) As Boolean
 
         Const Conn_Pass As String = "<db-password>"
         Dim dbPath As String
@@ -129,7 +127,7 @@ Public NotInheritable Class MainForm
         ' Test selects the driver that also accepts .accdb files.
         If Test Then Provider_Type_Version = "{Microsoft Access Driver (*.mdb, *.accdb)}"
 
-        dbPath = ConnectionStringFactory.ReadIniValue(DBPassword & "Drivers\Vertical", "Vertical", "Database", "{Microsoft Access Driver (*.mdb, *.accdb)}")
+        dbPath = ConnectionStringFactory.ReadIniValue(BasePath & "Drivers\Vertical", "Vertical", "Database", "{Microsoft Access Driver (*.mdb, *.accdb)}")
 
         Connection.ConnectionString = "DBQ=" & dbPath & ";DRIVER=" & Provider_Type_Version & ";UID=;PASSWORD=" & Conn_Pass & ";SERVER=" & Conn_Name & ";"
 
