@@ -2,13 +2,13 @@ Public NotInheritable Class InputDialog
     Public Result, InitialText As String
 
 
-    Public Sub New(ByVal PasswordText As String)
+    Public Sub New(ByVal DefaultText As String)
 
         ' This call is required by the designer.
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
-        Me.InitialText = PasswordText
+        Me.InitialText = DefaultText
 
     End Sub
 

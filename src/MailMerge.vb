@@ -1067,7 +1067,7 @@ Public NotInheritable Class MailMerge
         Dim sPassword As String = String.Empty
         Dim bSuccess As Boolean = True
         Dim sHost As String = String.Empty
-        Dim oMail As New System.Net.Mail.MailMessage
+        Dim oMail As System.Net.Mail.MailMessage
         Dim oMime As MimeMessage
         Dim oBuilder As BodyBuilder
         Dim bData As Byte()

@@ -14,7 +14,7 @@ Public Class Outlook2
         Dim oOutlookApplication As Microsoft.Office.Interop.Outlook.Application
         Dim OutlookMessage As Microsoft.Office.Interop.Outlook.MailItem
         oOutlookApplication = New Microsoft.Office.Interop.Outlook.Application()
-        Dim FindAccount As Boolean = False
+        Dim AccountFound As Boolean = False
         OutlookMessage = oOutlookApplication.CreateItem(OlItemType.olMailItem)
         Dim oSession As Microsoft.Office.Interop.Outlook.[NameSpace] = OutlookMessage.Session
         Dim oAccounts As Microsoft.Office.Interop.Outlook.Accounts = oSession.Accounts
@@ -26,7 +26,7 @@ Public Class Outlook2
             If oAccount.DisplayName.ToLower = mailObject.SenderAddress.ToLower Then
                 OutlookMessage.SendUsingAccount = oAccount
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oAccount)
-                FindAccount = True
+                AccountFound = True
                 Exit For
             End If
         Next
@@ -34,7 +34,7 @@ Public Class Outlook2
         System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession)
         ' With no matching account and ForceSend off, clearing SendOrOpen makes the message open
         ' instead of sending. It is passed ByVal, so the caller's value is unchanged.
-        If Not FindAccount And AppContext.Settings.ForceSend = False Then
+        If Not AccountFound And AppContext.Settings.ForceSend = False Then
             SendOrOpen = ""
             MsgBox("Mail lijkt niet uit account " & mailObject.SenderAddress & " te komen. Handmatige actie vereist.")
         End If

@@ -5,10 +5,10 @@ Friend Module UtilityFunctions
     ''' <summary>
     ''' Throws FileNotFoundException when the file does not exist.
     ''' </summary>
-    Function GetFileSize(ByVal A As String) As Long
+    Function GetFileSize(ByVal FileName As String) As Long
         'In Bytes
 
-        Dim finfo As New FileInfo(A)
+        Dim finfo As New FileInfo(FileName)
         GetFileSize = finfo.Length
 
     End Function
@@ -99,17 +99,17 @@ Friend Module UtilityFunctions
         Return Pw
     End Function
 
-    Function StripPattern(ByRef MailAddress As Object) As String
-        MailAddress = Regex.Replace(CStr(MailAddress), "<[^>]+>", "")
-        Return CStr(MailAddress)
+    Function StripPattern(ByRef Html As Object) As String
+        Html = Regex.Replace(CStr(Html), "<[^>]+>", "")
+        Return CStr(Html)
     End Function
 
     ''' <summary>
     ''' The text is UTF-8 encoded as given, e.g. "ä" yields two bytes.
     ''' </summary>
-    Function GetUtf8Bytes(ByVal hex As String) As Byte()
+    Function GetUtf8Bytes(ByVal text As String) As Byte()
         Dim encoding As System.Text.UTF8Encoding = New System.Text.UTF8Encoding()
-        Return encoding.GetBytes(hex)
+        Return encoding.GetBytes(text)
     End Function
 
 End Module
