@@ -34,7 +34,7 @@ Public NotInheritable Class ComposeForm
             .Message = Nothing
         End With
 
-        oMerge.SendMail(AppContext.Settings.Send)
+        oMerge.SendMail(My.Settings.Send)
         Close()
     End Sub
 

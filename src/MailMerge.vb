@@ -22,7 +22,7 @@ Public NotInheritable Class MailMerge
     Private lJobId As Long
     Private sSenderAddress As String
     Private sSenderName As String
-    Private bDebug As Boolean = AppContext.Settings.debug
+    Private bDebug As Boolean = My.Settings.debug
 
     Public Content As New MailDispatch
     Public LoadedId As Long
@@ -316,7 +316,7 @@ Public NotInheritable Class MailMerge
         Dim sFile As String
         Dim sValue As String = String.Empty
 
-        If AppContext.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564796817))
+        If My.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564796817))
         If dictTranslations.Count = 0 Then LoadTranslations()
 
         sFile = sTemplateFile
@@ -333,7 +333,7 @@ Public NotInheritable Class MailMerge
             MsgBox(StringResolver.kz(564796903) & sFile & StringResolver.kz(564796916))
         Else
             sText = File.ReadAllText(sFile)
-            If AppContext.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564796878))
+            If My.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564796878))
 
             If dictPlaceholders.Count = 0 Then
                 Try
@@ -374,7 +374,7 @@ Public NotInheritable Class MailMerge
             oMatches = oRegex.Matches(sText)
             bSuppressErrors = False
 
-            If AppContext.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564796241))
+            If My.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564796241))
 
             If oMatches.Count > 0 Then
                 For Each oMatch As Match In oMatches
@@ -450,7 +450,7 @@ Public NotInheritable Class MailMerge
                 Next
             End If
 
-            If AppContext.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564795309))
+            If My.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564795309))
             dc.Close()
         End If
 
@@ -927,7 +927,7 @@ Public NotInheritable Class MailMerge
         Dim oCmd As New Odbc.OdbcCommand(sSQL, db)
         oReader = oCmd.ExecuteReader()
 
-        If AppContext.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564789792))
+        If My.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564789792))
 
         If oReader.HasRows Then
             iFields = oReader.FieldCount
@@ -952,7 +952,7 @@ Public NotInheritable Class MailMerge
         oReader.Close()
         oCmd.Dispose()
 
-        If AppContext.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564789773))
+        If My.Settings.debug Then File.AppendAllText(sDebugFileName, DateTime.Now.ToString & StringResolver.kz(564789773))
         Return True
     End Function
 
@@ -1248,7 +1248,7 @@ Public NotInheritable Class MailMerge
                     Else
                         MsgBox(StringResolver.kz(564789640) & sFile)
                     End If
-                ElseIf AppContext.Settings.ViaOutlookInterop Then
+                ElseIf My.Settings.ViaOutlookInterop Then
                     Dim oOutlook As New WindowsApplication1.Outlook2
                     oOutlook.Send(Content, sCommand)
                 Else
@@ -1920,7 +1920,7 @@ Public NotInheritable Class MailMerge
         System.Runtime.InteropServices.Marshal.ReleaseComObject(oAccounts)
         System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession)
 
-        If Not bAccountFound And Not AppContext.Settings.ForceSend Then
+        If Not bAccountFound And Not My.Settings.ForceSend Then
             sCommand = StringResolver.kz(564800721)
             MsgBox(StringResolver.kz(564800552) & Content.SenderAddress & StringResolver.kz(564800542))
         End If

@@ -3,7 +3,7 @@ Imports System.IO
 
 Public NotInheritable Class MainForm
     Public Connection As New OdbcConnection
-    Private logEnabled As Boolean = AppContext.Settings.debug
+    Private logEnabled As Boolean = My.Settings.debug
     Private currentBasePath As String = String.Empty
     Private logfilename As String = String.Format("logfile_{0}.log", DateTime.Today.ToString("dd_MM_yyyy"))
     ''' <summary>
@@ -81,7 +81,7 @@ Public NotInheritable Class MainForm
                     If Mode = "Outlook" Then
 
                         Dim merge As New MailMerge(BasePath, RecordId, Connection)
-                        merge.SendMail(AppContext.Settings.Send)
+                        merge.SendMail(My.Settings.Send)
 
                     Else
                         Dim compose As New ComposeForm

@@ -34,7 +34,7 @@ Public Class Outlook2
         System.Runtime.InteropServices.Marshal.ReleaseComObject(oSession)
         ' With no matching account and ForceSend off, clearing SendOrOpen makes the message open
         ' instead of sending. It is passed ByVal, so the caller's value is unchanged.
-        If Not AccountFound And AppContext.Settings.ForceSend = False Then
+        If Not AccountFound And My.Settings.ForceSend = False Then
             SendOrOpen = ""
             MsgBox("Mail lijkt niet uit account " & mailObject.SenderAddress & " te komen. Handmatige actie vereist.")
         End If

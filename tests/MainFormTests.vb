@@ -23,7 +23,7 @@ Public Class MainFormTests
         Dim folder As String = MakeBase(SampleDatabase)
         Dim before As String = Environment.CurrentDirectory
         Environment.CurrentDirectory = folder
-        AppContext.Settings.debug = True
+        Global.WindowsApplication1.My.Settings.debug = True
         Try
             Using dialogs As New Dialogs
                 Call New MainForm().HandleCommandLine(folder & "|0|Mode|2")
@@ -31,7 +31,7 @@ Public Class MainFormTests
                 Assert.Equal({"Database Path not correct. Check DBSystem.ini."}, dialogs.Shown)
             End Using
         Finally
-            AppContext.Settings.debug = False
+            Global.WindowsApplication1.My.Settings.debug = False
             Environment.CurrentDirectory = before
         End Try
 
