@@ -40,9 +40,9 @@ Public NotInheritable Class MainForm
 
             Dim fields() As String = argument.Split("|".ToCharArray())
             Dim BasePath As String = fields(0)
-            Dim RecordId As Long = CLng("" & fields(1))
+            Dim RecordId As Long = CLng(fields(1))
             Dim Mode As String = fields(2)
-            Dim iAnzahlMails As Integer = CInt("" & fields(3))
+            Dim iAnzahlMails As Integer = CInt(fields(3))
 
             ' A new base folder always reopens the connection; the same one reconnects only when it
             ' is closed or broken.
